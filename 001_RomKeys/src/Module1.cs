@@ -6,6 +6,7 @@ using System.IO;
 using System.Management;
 using System.Runtime.CompilerServices;
 using System.Windows.Forms;
+using updaterPro;
 namespace RomKeys
 {
     [StandardModule]

@@ -970,11 +970,17 @@ dfuFileFoundNext:
     End Function
 
     ''' <summary>
-    ''' Reads at most pskey_value.Length words, and Len receives the count actually read.
+    ''' Reads the whole key: an array shorter than the key is replaced by one of the key's size.
+    ''' Len receives the count actually read.
     ''' </summary>
-    Public Function testEngineReadKey(ByVal pskey As UInt16, ByRef pskey_value() As UInt16, ByRef Len As UInt16)
+    Public Function testEngineReadKey(ByVal pskey As UInt16, ByRef pskey_value() As UInt16, ByRef Len As UInt16) As Boolean
         If testEngineHandle = 0 Then
             Return False
+        End If
+
+        Dim size As UInt16
+        If TestEngine.psSize(testEngineHandle, pskey, 0, size) = 1 AndAlso size > pskey_value.Length Then
+            ReDim pskey_value(size - 1)
         End If
 
         If TestEngine.psRead(testEngineHandle, pskey, 0, pskey_value.Length, _

@@ -671,7 +671,7 @@ Public Class Form1
         Try
 
             Dim wc As New WebClient
-            Dim responseString As String = wc.DownloadString("http://203.0.113.10:50303/webservices/dualmike/requestusr1code.php")
+            Dim responseString As String = wc.DownloadString(myIni.Configs("General").GetString("Usr1CodeUrl", "http://203.0.113.10:50303/webservices/dualmike/requestusr1code.php"))
 
 
             Dim des As New _3desLib

@@ -19,7 +19,7 @@ Module Language
     ''' Each value is one message id and means the same message in every language. ERROR_16 to
     ''' ERROR_19 and TempFileMissing equal the error code printed in their own text (16 to 19 and
     ''' 24), so renumbering them makes the shown code disagree with the name. Ids 2, 4, 5, 9, 10 and
-    ''' 13 have text but no member here, and can only be reached by passing the raw Integer.
+    ''' 13 have no member here; Id_t names them and the other messages that Form1 shows.
     ''' </summary>
     Enum LanguageString_t As Integer
         WaitForDevice = 0
@@ -51,8 +51,32 @@ Module Language
     End Enum
 
     ''' <summary>
+    ''' The names Form1 uses for its messages, each taking the id of an existing text.
+    ''' </summary>
+    Enum Id_t As Integer
+        searchingDevice = LanguageString_t.WaitForDevice
+        file_notValid_pleaseSelezStartAgain = 2
+        updateAborted = LanguageString_t.Aborted
+        DFU_errorWrite_beforeAction = 4
+        DFU_beta_version = 5
+        DFU_writing = LanguageString_t.StartDownload
+        DFU_download_error = 9
+        fw_versionTooOld = 10
+        fw_versionAlreadyInstalled = LanguageString_t.FwEqual
+        DFU_flashing = LanguageString_t.DownloadActive
+        detachAndReattach_inProgress = LanguageString_t.Rebooting
+        detachAndReattach_inProgress_Sec = LanguageString_t.Sec
+        file_fileError_pleaseSelezStartAgain = LanguageString_t.ERROR_16
+        file_btTypeError_pleaseSelezStartAgain = LanguageString_t.ERROR_19
+        backdoor_dfuOld_doYouWantToStart = LanguageString_t.FwOldQuestion
+        bt8000_writing = LanguageString_t.WriteKeys
+        ROM_writing = LanguageString_t.WriteRom
+        DFU_validate = LanguageString_t._98PERCENTO
+    End Enum
+
+    ''' <summary>
     ''' Returns the text for message id x in language Lang. x is Integer rather than
-    ''' LanguageString_t, so ids without an enum member can still be passed. An unknown language or
+    ''' LanguageString_t, so Id_t values and ids without a LanguageString_t member can be passed. An unknown language or
     ''' id gives an empty string and never Nothing, so the Replace calls at the end cannot fail on a
     ''' null.
     ''' </summary>
