@@ -84,6 +84,16 @@ Public Class UpdaterRunTests
         Assert.Null(Key(dev, 1, &H300))
     End Sub
 
+    Private Function Listens(ByVal port As Integer) As Boolean
+        Try
+            Using client As New Net.Sockets.TcpClient("127.0.0.1", port)
+                Return True
+            End Using
+        Catch ex As Net.Sockets.SocketException
+            Return False
+        End Try
+    End Function
+
     <Fact>
     Public Sub DualMikeWritesCodesFromTheServiceIntoUsr1()
         Dim dev As String = Modules("CSR8670", "&0293 = 0000 0000 0000 0064" & vbLf)
@@ -100,7 +110,10 @@ Public Class UpdaterRunTests
         Dim fw As String = Zip(dev, "fw.zip", "20210315.dfuDualMike")
         Using server As Process = Start(dev, "Usr1CodeServer.exe", port & " " & sql)
             Try
-                Threading.Thread.Sleep(2000)
+                Dim watch As Stopwatch = Stopwatch.StartNew()
+                Do Until watch.Elapsed.TotalSeconds > 20 OrElse Listens(port)
+                    Threading.Thread.Sleep(200)
+                Loop
                 Assert.Equal("DualMikeUpdater.exe 0", RunUpdater(dev, "DUALMIKE EN " & fw))
                 Assert.Equal("0C22 384E 5A0C 2238", Key(dev, 0, CsrFunctions.USR1))
                 Assert.Contains("LastDualMikeUpdateFile = " & fw, File.ReadAllText(Path.Combine(DataDir(dev), "config.ini")))
@@ -110,6 +123,36 @@ Public Class UpdaterRunTests
                 server.Kill()
             End Try
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Asks Form1's window to close, as its close box does.
+    ''' </summary>
+    Private Sub CloseWindow(ByVal dir As String)
+        Dim script As String = Path.Combine(dir, "close.py")
+        File.WriteAllLines(script, {"import sys", "from Xlib import display, X, protocol", "d = display.Display()",
+            "w = d.create_resource_object('window', int(sys.argv[1]))",
+            "w.send_event(protocol.event.ClientMessage(window=w, client_type=d.intern_atom('WM_PROTOCOLS'), data=(32, [d.intern_atom('WM_DELETE_WINDOW'), X.CurrentTime, 0, 0, 0])))",
+            "d.flush()"})
+        Process.Start("bash", "-c ""/usr/bin/python3 " & script & " $(xdotool search --name 'Zaldetia Updater' | head -1)""").WaitForExit()
+        Threading.Thread.Sleep(1500)
+    End Sub
+
+    <Fact>
+    Public Sub ClosingDuringAStepAsksFirst()
+        Dim dev As String = Modules()
+        Dim psr As String = Path.Combine(dev, "a.psrBtX1Pro")
+        File.WriteAllText(psr, "")
+        Using p As Process = Start(dev, "updaterPro.exe", "X1PRO EN 20200101 " & psr)
+            Threading.Thread.Sleep(3000)
+            CloseWindow(dev)
+            Press("key Tab Return")
+            Assert.False(p.WaitForExit(2000))
+            CloseWindow(dev)
+            Press("key Return")
+            p.WaitForExit(10000)
+        End Using
+        Assert.Equal("BTPROUpdater.exe 2", Launched(dev))
     End Sub
 
     <Fact>
