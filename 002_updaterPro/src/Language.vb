@@ -19,7 +19,7 @@ Module Language
     ''' Each value is one message id and means the same message in every language. ERROR_16 to
     ''' ERROR_19 and TempFileMissing equal the error code printed in their own text (16 to 19 and
     ''' 24), so renumbering them makes the shown code disagree with the name. Ids 2, 4, 5, 9, 10 and
-    ''' 13 have no member here; Id_t names them and the other messages that Form1 shows.
+    ''' 13 have no member here: Id_t names all of them but 13, which only the raw Integer reaches.
     ''' </summary>
     Enum LanguageString_t As Integer
         WaitForDevice = 0
@@ -76,9 +76,9 @@ Module Language
 
     ''' <summary>
     ''' Returns the text for message id x in language Lang. x is Integer rather than
-    ''' LanguageString_t, so Id_t values and ids without a LanguageString_t member can be passed. An unknown language or
-    ''' id gives an empty string and never Nothing, so the Replace calls at the end cannot fail on a
-    ''' null.
+    ''' LanguageString_t, so Id_t values and ids without a LanguageString_t member can be passed.
+    ''' An unknown language or id gives an empty string and never Nothing, so the Replace calls at
+    ''' the end cannot fail on a null.
     ''' </summary>
     Function getLangStr(ByVal Lang As Language_t, ByVal x As Integer) As String
         Dim res As String
