@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using Xunit;
 
 namespace RomKeys.Tests
@@ -57,6 +58,9 @@ namespace RomKeys.Tests
             Assert.Equal("9330 2C40 09E7 0917 3E40 1619\r\n", Run("READ_A2DP"));
             Run("A2DP_OFF");
             Assert.Equal("9330 2C40 09E7 0917 3E40 16F9\r\n", Run("READ_A2DP"));
+            // A module whose key store is full refuses the write.
+            File.WriteAllLines(Path.Combine(devices, "csr0", "pskeys"), Enumerable.Range(0x1000, 1024).Select(id => "&" + id.ToString("X4") + " = 0000"));
+            Assert.Equal("Error", Run("A2DP_ON"));
         }
 
         [Fact]

@@ -83,7 +83,8 @@ namespace RomKeys
             File.AppendAllText(p + "\\RomKeysLastCommand.txt", command.ToString() + "\r\n");
 
             // When no argument matched, command stays 0 and neither the device wait nor a result
-            // write happens. The result file is then left as the previous run left it.
+            // write happens. The result file is then left as the previous run left it. A failed
+            // wait writes "Error" to it.
             if (command != 0 && csr.waitForRomDevice())
             {
                 File.AppendAllText(p + "\\RomKeysLastCommand.txt", "rom found\r\n");
@@ -147,17 +148,15 @@ namespace RomKeys
                         // The on and off values match in their first five words and differ only in
                         // the sixth.
                         ushort[] a2dpOn = new ushort[] { 37680, 11328, 2535, 2327, 15936, 5657 };
-                        // The write result is not checked, and the result file is cleared either
-                        // way.
-                        csr.testEngineWriteKey(665, a2dpOn);
-                        File.WriteAllText(p + "\\RomKeysResult.txt", "");
+                        // The result file is cleared after a write, and says "Error" when the write
+                        // failed.
+                        File.WriteAllText(p + "\\RomKeysResult.txt", (bool)csr.testEngineWriteKey(665, a2dpOn) ? "" : "Error");
                         break;
                     }
                     case 4:
                     {
                         ushort[] a2dpOff = new ushort[] { 37680, 11328, 2535, 2327, 15936, 5881 };
-                        csr.testEngineWriteKey(665, a2dpOff);
-                        File.WriteAllText(p + "\\RomKeysResult.txt", "");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", (bool)csr.testEngineWriteKey(665, a2dpOff) ? "" : "Error");
                         break;
                     }
                     case 5:
@@ -165,22 +164,19 @@ namespace RomKeys
                         // The 30, 60 and NONE tables differ only at the second word and the
                         // third-to-last word; all other words match.
                         ushort[] ridaBkg30 = new ushort[] { 4096, 3083, 4096, 4111, 12548, 770, 16900, 1027, 21252, 1284, 25604, 1541, 29956, 1798, 34308, 2055, 38660, 2312, 43012, 2569, 47364, 2826, 51716, 3083, 56068, 3340, 60420, 3597, 65024, 3083, 65024, 4111 };
-                        csr.testEngineWriteKey(666, ridaBkg30);
-                        File.WriteAllText(p + "\\RomKeysResult.txt", "");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", (bool)csr.testEngineWriteKey(666, ridaBkg30) ? "" : "Error");
                         break;
                     }
                     case 6:
                     {
                         ushort[] ridaBkg60 = new ushort[] { 4096, 2312, 4096, 4111, 12548, 770, 16900, 1027, 21252, 1284, 25604, 1541, 29956, 1798, 34308, 2055, 38660, 2312, 43012, 2569, 47364, 2826, 51716, 3083, 56068, 3340, 60420, 3597, 65024, 2312, 65024, 4111 };
-                        csr.testEngineWriteKey(666, ridaBkg60);
-                        File.WriteAllText(p + "\\RomKeysResult.txt", "");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", (bool)csr.testEngineWriteKey(666, ridaBkg60) ? "" : "Error");
                         break;
                     }
                     case 7:
                     {
                         ushort[] ridaBkgNone = new ushort[] { 4096, 4111, 4096, 4111, 12548, 770, 16900, 1027, 21252, 1284, 25604, 1541, 29956, 1798, 34308, 2055, 38660, 2312, 43012, 2569, 47364, 2826, 51716, 3083, 56068, 3340, 60420, 3597, 65024, 4111, 65024, 4111 };
-                        csr.testEngineWriteKey(666, ridaBkgNone);
-                        File.WriteAllText(p + "\\RomKeysResult.txt", "");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", (bool)csr.testEngineWriteKey(666, ridaBkgNone) ? "" : "Error");
                         break;
                     }
                     case 8:
@@ -227,6 +223,10 @@ namespace RomKeys
                 // Disconnect runs only after a device was found. It is skipped when the wait fails
                 // or the command is 0.
                 csr.testEngineDisconnect();
+            }
+            else if (command != 0)
+            {
+                File.WriteAllText(p + "\\RomKeysResult.txt", "Error");
             }
             // Exit code 0 is returned in every case, so callers need to read RomKeysResult.txt to
             // learn the outcome.

@@ -237,7 +237,7 @@ Public Class CsrFunctions
                 If inError Then
                     returnObj.Add(oReturn)
                     returnValue = -1
-                    Exit For
+                    Return returnValue
                 End If
 
                 returnObj.Add(oReturn)
@@ -341,24 +341,24 @@ Public Class CsrFunctions
                 Case 1
                     Select Case Path.GetExtension(dfuFiles(0)).ToUpperInvariant
                         Case ".ZIP", ".BTX", ".ZALDETIAFIRMWARE"
-                            Dim objZip As New ZipFile(dfuFiles(0))
-                            ' Each entry's full target path is resolved and must stay under the
-                            ' temp directory before anything is extracted. One entry resolving
-                            ' outside it, for example through ".." or a rooted name, rejects the
-                            ' whole archive as InvalidFile and nothing is written. The trailing
-                            ' separator keeps a sibling folder such as "temp2" from passing the
-                            ' prefix test.
-                            Dim extractBase As String = Path.GetFullPath(tempDir).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-                            For Each entry As ZipEntry In objZip
-                                Dim entryTarget As String = Path.GetFullPath(Path.Combine(extractBase, entry.FileName))
-                                If Not entryTarget.StartsWith(extractBase, StringComparison.OrdinalIgnoreCase) Then
-                                    objZip.Dispose()
-                                    retValue = checkDfuFileReturnCode.InvalidFile
-                                    Return False
-                                End If
-                            Next
-                            objZip.ExtractAll(tempDir)
-                            objZip.Dispose()
+                            Using objZip As New ZipFile(dfuFiles(0))
+                                ' Each entry's full target path is resolved and must stay under the
+                                ' temp directory before anything is extracted. One entry resolving
+                                ' outside it, for example through ".." or a rooted name, rejects the
+                                ' whole archive as InvalidFile and nothing is written. The trailing
+                                ' separator keeps a sibling folder such as "temp2" from passing the
+                                ' prefix test.
+                                Dim extractBase As String = Path.GetFullPath(tempDir).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+                                For Each entry As ZipEntry In objZip
+                                    Dim entryTarget As String = Path.GetFullPath(Path.Combine(extractBase, entry.FileName))
+                                    If Not entryTarget.StartsWith(extractBase, StringComparison.OrdinalIgnoreCase) Then
+                                        objZip.Dispose()
+                                        retValue = checkDfuFileReturnCode.InvalidFile
+                                        Return False
+                                    End If
+                                Next
+                                objZip.ExtractAll(tempDir)
+                            End Using
                             ' The archive is removed so the next pass counts only what it
                             ' contained.
                             File.Delete(dfuFiles(0))

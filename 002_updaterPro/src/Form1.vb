@@ -370,7 +370,7 @@ Public Class Form1
                     End If
 
                     ' attention DFU first then PSR then USER KEY1 (in this order)
-                    If (btType = CsrFunctions.BtType_t.DualMike) Then
+                    If (btType = CsrFunctions.BtType_t.DualMike) And retValue <> &H80 Then
                         If (attenzione_azione_necessaria_solo_aggiornare_psr_using_this_usr1code <> "") Then
                             If writeUsr1DualMike(attenzione_azione_necessaria_solo_aggiornare_psr_using_this_usr1code) Then
                                 ' update riuscito
@@ -567,7 +567,7 @@ Public Class Form1
 
         End Try
 
-        If exitCode = 0 Then
+        If ret Then
             Return True
         End If
         Return False
