@@ -150,13 +150,13 @@ namespace RomKeys
                         ushort[] a2dpOn = new ushort[] { 37680, 11328, 2535, 2327, 15936, 5657 };
                         // The result file is cleared after a write, and says "Error" when the write
                         // failed.
-                        File.WriteAllText(p + "\\RomKeysResult.txt", (bool)csr.testEngineWriteKey(665, a2dpOn) ? "" : "Error");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(665, a2dpOn) ? "" : "Error");
                         break;
                     }
                     case 4:
                     {
                         ushort[] a2dpOff = new ushort[] { 37680, 11328, 2535, 2327, 15936, 5881 };
-                        File.WriteAllText(p + "\\RomKeysResult.txt", (bool)csr.testEngineWriteKey(665, a2dpOff) ? "" : "Error");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(665, a2dpOff) ? "" : "Error");
                         break;
                     }
                     case 5:
@@ -164,19 +164,19 @@ namespace RomKeys
                         // The 30, 60 and NONE tables differ only at the second word and the
                         // third-to-last word; all other words match.
                         ushort[] ridaBkg30 = new ushort[] { 4096, 3083, 4096, 4111, 12548, 770, 16900, 1027, 21252, 1284, 25604, 1541, 29956, 1798, 34308, 2055, 38660, 2312, 43012, 2569, 47364, 2826, 51716, 3083, 56068, 3340, 60420, 3597, 65024, 3083, 65024, 4111 };
-                        File.WriteAllText(p + "\\RomKeysResult.txt", (bool)csr.testEngineWriteKey(666, ridaBkg30) ? "" : "Error");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(666, ridaBkg30) ? "" : "Error");
                         break;
                     }
                     case 6:
                     {
                         ushort[] ridaBkg60 = new ushort[] { 4096, 2312, 4096, 4111, 12548, 770, 16900, 1027, 21252, 1284, 25604, 1541, 29956, 1798, 34308, 2055, 38660, 2312, 43012, 2569, 47364, 2826, 51716, 3083, 56068, 3340, 60420, 3597, 65024, 2312, 65024, 4111 };
-                        File.WriteAllText(p + "\\RomKeysResult.txt", (bool)csr.testEngineWriteKey(666, ridaBkg60) ? "" : "Error");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(666, ridaBkg60) ? "" : "Error");
                         break;
                     }
                     case 7:
                     {
                         ushort[] ridaBkgNone = new ushort[] { 4096, 4111, 4096, 4111, 12548, 770, 16900, 1027, 21252, 1284, 25604, 1541, 29956, 1798, 34308, 2055, 38660, 2312, 43012, 2569, 47364, 2826, 51716, 3083, 56068, 3340, 60420, 3597, 65024, 4111, 65024, 4111 };
-                        File.WriteAllText(p + "\\RomKeysResult.txt", (bool)csr.testEngineWriteKey(666, ridaBkgNone) ? "" : "Error");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(666, ridaBkgNone) ? "" : "Error");
                         break;
                     }
                     case 8:

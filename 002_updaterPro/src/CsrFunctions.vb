@@ -950,10 +950,9 @@ dfuFileFoundNext:
     End Function
 
     ''' <summary>
-    ''' No return type is declared, so the Boolean comes back as Object. The whole array is written,
-    ''' and its length sets the key length.
+    ''' The whole array is written, and its length sets the key length.
     ''' </summary>
-    Public Function testEngineWriteKey(ByVal pskey As UInt16, ByVal pskey_value() As UInt16)
+    Public Function testEngineWriteKey(ByVal pskey As UInt16, ByVal pskey_value() As UInt16) As Boolean
         Dim stat As Integer
         If testEngineHandle = 0 Then
             Return False

@@ -855,7 +855,7 @@ Public Class Form1
         End
     End Sub
 
-    Private Function waitForCsrDevice()
+    Private Function waitForCsrDevice() As Boolean
         csr.testEngineDisconnect()
         If btType = CsrFunctions.BtType_t.GO Or btType = CsrFunctions.BtType_t.Mini Then
             Return csr.waitForCsrGoDevice()
