@@ -99,7 +99,7 @@ namespace RomKeys
                         // a2dpValues is passed by ref, so the array read back can replace the
                         // one-element placeholder. a2dpKeyLength then gives the number of words to
                         // format.
-                        if (csr.testEngineReadKey(665, ref a2dpValues, ref a2dpKeyLength))
+                        if (csr.testEngineReadKey(CsrFunctions.USR15, ref a2dpValues, ref a2dpKeyLength))
                         {
                             // A successful read of zero length leaves the result empty, unlike a
                             // failed read, which writes "Error".
@@ -125,7 +125,7 @@ namespace RomKeys
                     {
                         ushort[] ridaBkgValues = new ushort[1];
                         string ridaBkgResult = "";
-                        if (csr.testEngineReadKey(666, ref ridaBkgValues, ref ridaBkgKeyLength))
+                        if (csr.testEngineReadKey(CsrFunctions.USR16, ref ridaBkgValues, ref ridaBkgKeyLength))
                         {
                             if (ridaBkgKeyLength != 0)
                             {
@@ -150,13 +150,13 @@ namespace RomKeys
                         ushort[] a2dpOn = new ushort[] { 37680, 11328, 2535, 2327, 15936, 5657 };
                         // The result file is cleared after a write, and says "Error" when the write
                         // failed.
-                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(665, a2dpOn) ? "" : "Error");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(CsrFunctions.USR15, a2dpOn) ? "" : "Error");
                         break;
                     }
                     case 4:
                     {
                         ushort[] a2dpOff = new ushort[] { 37680, 11328, 2535, 2327, 15936, 5881 };
-                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(665, a2dpOff) ? "" : "Error");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(CsrFunctions.USR15, a2dpOff) ? "" : "Error");
                         break;
                     }
                     case 5:
@@ -164,19 +164,19 @@ namespace RomKeys
                         // The 30, 60 and NONE tables differ only at the second word and the
                         // third-to-last word; all other words match.
                         ushort[] ridaBkg30 = new ushort[] { 4096, 3083, 4096, 4111, 12548, 770, 16900, 1027, 21252, 1284, 25604, 1541, 29956, 1798, 34308, 2055, 38660, 2312, 43012, 2569, 47364, 2826, 51716, 3083, 56068, 3340, 60420, 3597, 65024, 3083, 65024, 4111 };
-                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(666, ridaBkg30) ? "" : "Error");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(CsrFunctions.USR16, ridaBkg30) ? "" : "Error");
                         break;
                     }
                     case 6:
                     {
                         ushort[] ridaBkg60 = new ushort[] { 4096, 2312, 4096, 4111, 12548, 770, 16900, 1027, 21252, 1284, 25604, 1541, 29956, 1798, 34308, 2055, 38660, 2312, 43012, 2569, 47364, 2826, 51716, 3083, 56068, 3340, 60420, 3597, 65024, 2312, 65024, 4111 };
-                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(666, ridaBkg60) ? "" : "Error");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(CsrFunctions.USR16, ridaBkg60) ? "" : "Error");
                         break;
                     }
                     case 7:
                     {
                         ushort[] ridaBkgNone = new ushort[] { 4096, 4111, 4096, 4111, 12548, 770, 16900, 1027, 21252, 1284, 25604, 1541, 29956, 1798, 34308, 2055, 38660, 2312, 43012, 2569, 47364, 2826, 51716, 3083, 56068, 3340, 60420, 3597, 65024, 4111, 65024, 4111 };
-                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(666, ridaBkgNone) ? "" : "Error");
+                        File.WriteAllText(p + "\\RomKeysResult.txt", csr.testEngineWriteKey(CsrFunctions.USR16, ridaBkgNone) ? "" : "Error");
                         break;
                     }
                     case 8:
@@ -184,7 +184,7 @@ namespace RomKeys
                         ushort[] romValues = new ushort[1];
                         string hexText = "";
                         string romVersion = "";
-                        if (csr.testEngineReadKey(264, ref romValues, ref romVersionKeyLength))
+                        if (csr.testEngineReadKey(CsrFunctions.FRIENDLY_NAME, ref romValues, ref romVersionKeyLength))
                         {
                             if (romVersionKeyLength != 0)
                             {

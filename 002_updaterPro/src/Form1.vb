@@ -651,7 +651,7 @@ Public Class Form1
         If waitForCsrDevice() Then
             Dim value(255) As UInt16
             Dim len As UInt16
-            csr.testEngineReadKey(659, value, len)
+            csr.testEngineReadKey(CsrFunctions.USR9, value, len)
             Dim model(3) As UInt16
             model(0) = value(3) / 100
             model(1) = (value(3) Mod 100) / 10
@@ -725,7 +725,7 @@ Public Class Form1
             Application.DoEvents()
             Dim ret As Boolean = True
 
-            ret = csr.testEngineWriteKey(651, words)
+            ret = csr.testEngineWriteKey(CsrFunctions.USR1, words)
 
             csr.testEngineDisconnect()
             Return ret
@@ -761,29 +761,29 @@ Public Class Form1
             ' cancella le chiavi dopo aver verificato il dispositivo (dati dispositivo)
             Dim delKeysBef As New List(Of UInt16)
             If doNotDeleteKey0 = False Then
-                delKeysBef.Add(&H28A)    ' 650 -> device name
+                delKeysBef.Add(CsrFunctions.USR0)    ' 650 -> device name
             End If
-            delKeysBef.Add(&H28B)    ' 651 -> snumber
-            delKeysBef.Add(&H28C)    ' 652 -> country
-            delKeysBef.Add(&H28D)    ' 653 -> model
-            delKeysBef.Add(&H28E)    ' 654 -> hardware version
-            delKeysBef.Add(&H28F)    ' 655 -> status
-            delKeysBef.Add(&H290)    ' 656 -> number of sound-nv-record
-            delKeysBef.Add(&H291)    ' 657 -> number of sound-nv-record
-            delKeysBef.Add(&H293)    ' 659 -> firmware version
-            delKeysBef.Add(&H294)    ' 660 -> language
-            delKeysBef.Add(&H295)    ' 661 -> key shift
-            delKeysBef.Add(&H296)    ' 662 -> powermatch min range
-            delKeysBef.Add(&H297)    ' 663 -> powermatch adjusting threshold
-            delKeysBef.Add(&H298)    ' 664 -> powermatch max slave power
-            delKeysBef.Add(&H299)    ' 665 -> static attenuation
-            delKeysBef.Add(&H29A)    ' 666 -> curve name
-            delKeysBef.Add(&H29B)    ' 667 -> settings part 2
+            delKeysBef.Add(CsrFunctions.USR1)    ' 651 -> snumber
+            delKeysBef.Add(CsrFunctions.USR2)    ' 652 -> country
+            delKeysBef.Add(CsrFunctions.USR3)    ' 653 -> model
+            delKeysBef.Add(CsrFunctions.USR4)    ' 654 -> hardware version
+            delKeysBef.Add(CsrFunctions.USR5)    ' 655 -> status
+            delKeysBef.Add(CsrFunctions.USR6)    ' 656 -> number of sound-nv-record
+            delKeysBef.Add(CsrFunctions.USR7)    ' 657 -> number of sound-nv-record
+            delKeysBef.Add(CsrFunctions.USR9)    ' 659 -> firmware version
+            delKeysBef.Add(CsrFunctions.USR10)    ' 660 -> language
+            delKeysBef.Add(CsrFunctions.USR11)    ' 661 -> key shift
+            delKeysBef.Add(CsrFunctions.USR12)    ' 662 -> powermatch min range
+            delKeysBef.Add(CsrFunctions.USR13)    ' 663 -> powermatch adjusting threshold
+            delKeysBef.Add(CsrFunctions.USR14)    ' 664 -> powermatch max slave power
+            delKeysBef.Add(CsrFunctions.USR15)    ' 665 -> static attenuation
+            delKeysBef.Add(CsrFunctions.USR16)    ' 666 -> curve name
+            delKeysBef.Add(CsrFunctions.USR17)    ' 667 -> settings part 2
             If btType <> CsrFunctions.BtType_t.Mesh Then
-                delKeysBef.Add(&H29C)    ' 668 -> messaggio da avviare per mesh call
+                delKeysBef.Add(CsrFunctions.USR18)    ' 668 -> messaggio da avviare per mesh call
             End If
-            delKeysBef.Add(&H29D)    ' 669 -> data fw aggiornamento
-            delKeysBef.Add(&H29E)    ' 670 -> nome di default fw aggiornamento
+            delKeysBef.Add(CsrFunctions.USR19)    ' 669 -> data fw aggiornamento
+            delKeysBef.Add(CsrFunctions.USR20)    ' 670 -> nome di default fw aggiornamento
             If csr.testEngineDeleteKeys(delKeysBef) = False Then
                 myRet = False
             End If
