@@ -1,16 +1,10 @@
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
-using RomKeys.My;
 using System;
 using System.IO;
-using System.Management;
-using System.Runtime.CompilerServices;
-using System.Windows.Forms;
 using updaterPro;
 namespace RomKeys
 {
-    [StandardModule]
-    internal sealed class Module1
+    internal static class Module1
     {
         /// <summary>
         /// One shared CsrFunctions instance is used for the device wait, every key access and the
@@ -18,17 +12,17 @@ namespace RomKeys
         /// </summary>
         private static CsrFunctions csr = new CsrFunctions();
         [STAThread]
-        public static void Main()
+        public static void Main(string[] args)
         {
             // Variables
-            ushort a2dpKeyLength = default(ushort);
+            ushort a2dpKeyLength = 0;
             // These lengths are filled in through ref by testEngineReadKey and start at 0.
-            ushort ridaBkgKeyLength = default(ushort);
-            ushort romVersionKeyLength = default(ushort);
+            ushort ridaBkgKeyLength = 0;
+            ushort romVersionKeyLength = 0;
             int command = 0;
 
             // Process command line arguments
-            foreach (string arg in MyProject.Application.CommandLineArgs)
+            foreach (string arg in args)
             {
                 string text = arg.ToUpperInvariant();
                 
@@ -203,8 +197,8 @@ namespace RomKeys
                                     // first, so the low byte is emitted before the high byte. For
                                     // example, a word "3156" gives "V" then "1".
                                     romVersion = romVersion
-                                        + Conversions.ToString(Strings.Chr((int)Convert.ToInt16(word.Substring(2, 2), 16)))
-                                        + Conversions.ToString(Strings.Chr((int)Convert.ToInt16(word.Substring(0, 2), 16)));
+                                        + Strings.Chr(Convert.ToInt16(word.Substring(2, 2), 16))
+                                        + Strings.Chr(Convert.ToInt16(word.Substring(0, 2), 16));
                                 }
                             }
                             else
