@@ -62,12 +62,7 @@ Public Class Form1
 
         Application.DoEvents()
 
-        Dim logFilename As String
-        logFilename = ""
-        If logFilename = "" OrElse Not File.Exists(logFilename) Then
-            logFilename = Constants.appPath & "\log.txt"
-        End If
-        myLog = New MyLogClass(logFilename, True)
+        myLog = New MyLogClass(Constants.appPath & "\log.txt", True)
         myLog.Write("Update started [Zaldetia Updater 3.72]", MyLogClass.logType.INFO, True, True)
 
         For Each str As String In My.Application.CommandLineArgs
@@ -317,21 +312,20 @@ Public Class Form1
                 End If
             Else
                 args = "0"
-                Dim tool_proof_action_needed_VERIFIED As Boolean = True
-                Dim attenzione_azione_necessaria_solo_aggiornare_psr_using_this_usr1code As String = ""
-                Dim model_proof_action_needed_IdoNOTknowHowToCheckTheUSR1CODE As Boolean = True   ' la verifca del VERIFIED non mi basta perche non è incluso il modello poi dovrei fare ricerca del firmware-version
+                Dim usr1Code As String = ""
+                Dim updateAllowed As Boolean = True
                 If (btType = CsrFunctions.BtType_t.DualMike) Then
-                    model_proof_action_needed_IdoNOTknowHowToCheckTheUSR1CODE = False
+                    updateAllowed = False
                     If checkDualMikeVersionForUsr1Code() Then
-                        attenzione_azione_necessaria_solo_aggiornare_psr_using_this_usr1code = getDualMikeUsr1Code()
-                        If (attenzione_azione_necessaria_solo_aggiornare_psr_using_this_usr1code <> "") Then
-                            model_proof_action_needed_IdoNOTknowHowToCheckTheUSR1CODE = True
+                        usr1Code = getDualMikeUsr1Code()
+                        If (usr1Code <> "") Then
+                            updateAllowed = True
                         End If
                     Else
-                        model_proof_action_needed_IdoNOTknowHowToCheckTheUSR1CODE = True
+                        updateAllowed = True
                     End If
                 End If
-                If model_proof_action_needed_IdoNOTknowHowToCheckTheUSR1CODE = True Then       ' se va bene
+                If updateAllowed = True Then       ' se va bene
                     ' attention DFU first then PSR then USER KEY1 (in this order)
                     If retValue And &H2 Then
                         If downloadDFU(fwNewFlashDfuFilePath) Then
@@ -371,8 +365,8 @@ Public Class Form1
 
                     ' attention DFU first then PSR then USER KEY1 (in this order)
                     If (btType = CsrFunctions.BtType_t.DualMike) And retValue <> &H80 Then
-                        If (attenzione_azione_necessaria_solo_aggiornare_psr_using_this_usr1code <> "") Then
-                            If writeUsr1DualMike(attenzione_azione_necessaria_solo_aggiornare_psr_using_this_usr1code) Then
+                        If (usr1Code <> "") Then
+                            If writeUsr1DualMike(usr1Code) Then
                                 ' update riuscito
                             Else
                                 retValue = &H80
@@ -723,9 +717,7 @@ Public Class Form1
 
             Label1.Text = Language.getLangStr(lang, Language.Id_t.bt8000_writing)
             Application.DoEvents()
-            Dim ret As Boolean = True
-
-            ret = csr.testEngineWriteKey(CsrFunctions.USR1, words)
+            Dim ret As Boolean = csr.testEngineWriteKey(CsrFunctions.USR1, words)
 
             csr.testEngineDisconnect()
             Return ret
