@@ -58,7 +58,7 @@ Public Class makeCryptedCode
     ''' <summary>
     ''' decrypt codice
     ''' </summary>
-    Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button3.Click
+    Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
         Try
             'dekrypta
             TextBox2.Text = clib.Decrypt(TextBox1.Text)
@@ -67,7 +67,7 @@ Public Class makeCryptedCode
         End Try
     End Sub
 
-    Private Sub Button2_Click_1(sender As Object, e As EventArgs) Handles Button2.Click
+    Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         Try
             'enkrypta
             TextBox2.Text = clib.Encrypt(TextBox1.Text)
