@@ -12,10 +12,7 @@ Public Class CsrFunctions
     ''' </summary>
     Public Const CSR_PNPDeviceID As String = "USB\\VID_0A12&PID_0001"
     Public Const CSR_DFU_PNPDeviceID As String = "USB\\VID_0A12&PID_FFFF"
-    ''' <summary>
-    ''' 2578 is &amp;H0A12, the VID in the two device ID strings above.
-    ''' </summary>
-    Public Const CSR_VID As UShort = 2578
+    Public Const CSR_VID As UShort = &HA12
     Public Const CSR_PID As UShort = &H1
     Public Const CSR_DFU_PID As UShort = &HFFFF
 
@@ -440,34 +437,34 @@ dfuFileFoundNext:
             dfuFileFound = False
             Select Case Path.GetExtension(flashDfuFilePath).ToUpperInvariant
                 Case ".DFUX1PRO"
-                    If (btType = btType_t.X1Pro Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X1Pro Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUX2PRO"
-                    If (btType = btType_t.X2Pro Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X2Pro Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUXIL"
-                    If (btType = btType_t.XIL Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.XIL Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUNEXTPRO"
-                    If (btType = btType_t.NextPro Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.NextPro Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUX1PROMWE", ".DFUX1PROTFT"
-                    If (btType = btType_t.X1Pro Or btType = btType_t.Backdoor) Then dfuFileFound = True
-                    If (btType = btType_t.X1ProMWE Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X1Pro Or btType = BtType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X1ProMWE Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUX2PROMWE", ".DFUX2PROTFT"
-                    If (btType = btType_t.X2Pro Or btType = btType_t.Backdoor) Then dfuFileFound = True
-                    If (btType = btType_t.X2ProMWE Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X2Pro Or btType = BtType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X2ProMWE Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUBTX1PROS"
-                    If (btType = btType_t.X1ProS Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X1ProS Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUBTX2PROS"
-                    If (btType = btType_t.X2ProS Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X2ProS Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUNEXTPROMWE", ".DFUNEXTPROTFT"
-                    If (btType = btType_t.NextPro Or btType = btType_t.Backdoor) Then dfuFileFound = True
-                    If (btType = btType_t.NextProMWE Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.NextPro Or btType = BtType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.NextProMWE Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUGO"
-                    If (btType = btType_t.GO Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.GO Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUBTMINI"
-                    If (btType = btType_t.Mini Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.Mini Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUDUALMIKE"
-                    If (btType = btType_t.DualMike Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.DualMike Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".DFUBTMESH"
-                    If (btType = btType_t.Mesh Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.Mesh Or btType = BtType_t.Backdoor) Then dfuFileFound = True
             End Select
 
             If Not dfuFileFound Then
@@ -482,23 +479,23 @@ dfuFileFoundNext:
             dfuFileFound = False
             Select Case Path.GetExtension(flashPsrFilePath).ToUpperInvariant
                 Case ".PSRBTNEXTPRO"
-                    If (btType = btType_t.NextPro Or btType = btType_t.NextProMWE Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.NextPro Or btType = BtType_t.NextProMWE Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".PSRBTX1PRO"
-                    If (btType = btType_t.X1Pro Or btType = btType_t.X1ProMWE Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X1Pro Or btType = BtType_t.X1ProMWE Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".PSRBTX2PRO"
-                    If (btType = btType_t.X2Pro Or btType = btType_t.X2ProMWE Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X2Pro Or btType = BtType_t.X2ProMWE Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".PSRBTX1PROS"
-                    If (btType = btType_t.X1ProS Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X1ProS Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".PSRBTX2PROS"
-                    If (btType = btType_t.X2ProS Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X2ProS Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".PSRBTXIL"
-                    If (btType = btType_t.XIL Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.XIL Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".PSRBTMINI"
-                    If (btType = btType_t.Mini Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.Mini Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".PSRDUALMIKE"
-                    If (btType = btType_t.DualMike Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.DualMike Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".PSRBTMESH"
-                    If (btType = btType_t.Mesh Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.Mesh Or btType = BtType_t.Backdoor) Then dfuFileFound = True
             End Select
 
             If Not dfuFileFound Then
@@ -511,9 +508,9 @@ dfuFileFoundNext:
             dfuFileFound = False
             Select Case Path.GetExtension(romPsrFilePath).ToUpperInvariant
                 Case ".PSRROMNEXTPRO"
-                    If (btType = btType_t.NextPro Or btType = btType_t.NextProMWE Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.NextPro Or btType = BtType_t.NextProMWE Or btType = BtType_t.Backdoor) Then dfuFileFound = True
                 Case ".PSRROMBTX2PROS"
-                    If (btType = btType_t.X2ProS Or btType = btType_t.Backdoor) Then dfuFileFound = True
+                    If (btType = BtType_t.X2ProS Or btType = BtType_t.Backdoor) Then dfuFileFound = True
             End Select
 
             If Not dfuFileFound Then
@@ -872,7 +869,7 @@ dfuFileFoundNext:
     End Function
 
     Public Function testEngineWriteDefaultVolumeESensibilita() As Boolean
-        Dim dminor_success As Integer = 1
+        Dim success As Integer = 1
         Dim audio_key(0) As UInt16
         Dim lenght_read As UInt16
 
@@ -886,15 +883,15 @@ dfuFileFoundNext:
             Else
                 audio_key(0) = 6
             End If
-            dminor_success = dminor_success And TestEngine.psWrite(testEngineHandle, AUDIO_OUTPUT_GAIN, 0, audio_key.Length, audio_key)
+            success = success And TestEngine.psWrite(testEngineHandle, AUDIO_OUTPUT_GAIN, 0, audio_key.Length, audio_key)
         End If
 
         audio_key(0) = 3
-        dminor_success = dminor_success And TestEngine.psWrite(testEngineHandle, AUDIO_INPUT_GAIN, 0, audio_key.Length, audio_key)
+        success = success And TestEngine.psWrite(testEngineHandle, AUDIO_INPUT_GAIN, 0, audio_key.Length, audio_key)
 
         ' The results are combined with a bitwise And starting from 1, so True needs every write's
         ' result to keep bit 0 set. The Integer is converted to Boolean on return.
-        Return dminor_success
+        Return success
     End Function
 
     Public Function testEngineWriteFirmwareData(ByVal d As Date) As Boolean
