@@ -7,7 +7,7 @@ dotnet build updater.slnx -nologo -v q || exit 1
 export MONO_IOMAP=all XDG_DATA_HOME="$(mktemp -d)" CSR_DEVICES="$(mktemp -d)"
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 passed=0 failed=0
-for tests in 002_updaterPro/Tests/bin/Debug/net48/updaterPro.Tests.dll 001_RomKeys/Tests/bin/Debug/net48/RomKeys.Tests.dll; do
+for tests in updaterPro/Tests/bin/Debug/net48/updaterPro.Tests.dll RomKeys/Tests/bin/Debug/net48/RomKeys.Tests.dll; do
   rm -f "$tests.xml"
   xvfb-run -a mono "$runner" "$tests" -noshadow -parallel none -xml "$tests.xml"
   p=$(grep -o 'passed="[0-9]*"' "$tests.xml" | head -1 | tr -dc 0-9)
