@@ -4,8 +4,9 @@
 set -u
 cd "$(dirname "$0")"
 dotnet build updater.slnx -nologo -v q || exit 1
-export MONO_IOMAP=all XDG_DATA_HOME="$(mktemp -d)" CSR_DEVICES="$(mktemp -d)"
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
+# A fresh HOME keeps the file dialogs from starting in a folder an earlier run left in ~/.mono.
+export MONO_IOMAP=all XDG_DATA_HOME="$(mktemp -d)" CSR_DEVICES="$(mktemp -d)" HOME="$(mktemp -d)"
 passed=0 failed=0
 for tests in updaterPro/Tests/bin/Debug/net48/updaterPro.Tests.dll RomKeys/Tests/bin/Debug/net48/RomKeys.Tests.dll; do
   rm -f "$tests.xml"
