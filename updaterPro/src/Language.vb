@@ -27,7 +27,7 @@ Module Language
         Aborted = 3
         PrepareDownload = 6
         StartDownload = 7
-        TrasnferError = 8
+        TransferError = 8
         FwEqual = 11
         DownloadActive = 12
         Rebooting = 14
@@ -113,7 +113,7 @@ Module Language
                         res = "Preparing for downloading the new firmware... "
                     Case LanguageString_t.StartDownload
                         res = "Starting download process..."
-                    Case LanguageString_t.TrasnferError
+                    Case LanguageString_t.TransferError
                         res = "Transfer error!"
                     Case 9
                         res = "Can not initialize the device!"
@@ -177,7 +177,7 @@ Module Language
                         res = "Preparativi per il trasferimento... "
                     Case LanguageString_t.StartDownload
                         res = "Avvio trasferimento..."
-                    Case LanguageString_t.TrasnferError
+                    Case LanguageString_t.TransferError
                         res = "Problema durante il trasferimento!"
                     Case 9
                         res = "Non riesco a far partire il device!"
@@ -234,7 +234,7 @@ Module Language
                         res = "Preparing for downloading the new firmware... "
                     Case LanguageString_t.StartDownload
                         res = "Starting download process..."
-                    Case LanguageString_t.TrasnferError
+                    Case LanguageString_t.TransferError
                         res = "Transfer error!"
                     Case 9
                         res = "Can not initialize the device!"
@@ -293,7 +293,7 @@ Module Language
                         res = "Preparing for downloading the new firmware... "
                     Case LanguageString_t.StartDownload
                         res = "Starting download process..."
-                    Case LanguageString_t.TrasnferError
+                    Case LanguageString_t.TransferError
                         res = "Transfer error!"
                     Case 9
                         res = "Can not initialize the device!"
@@ -350,7 +350,7 @@ Module Language
                         res = "Preparing for downloading the new firmware... "
                     Case LanguageString_t.StartDownload
                         res = "Starting download process..."
-                    Case LanguageString_t.TrasnferError
+                    Case LanguageString_t.TransferError
                         res = "Transfer error!"
                     Case 9
                         res = "Can not initialize the device!"
@@ -410,7 +410,7 @@ Module Language
                         res = "ファームウェア更新の準備をしています。"
                     Case LanguageString_t.StartDownload
                         res = "ファームウェアの更新処理を開始します。"
-                    Case LanguageString_t.TrasnferError
+                    Case LanguageString_t.TransferError
                         res = "転送エラー！"
                     Case 9
                         res = "インカムを初期化出来ませんでした！"
